@@ -571,7 +571,7 @@ Public Class Service1
                         tempdate = Date.ParseExact(frmdate.Year & Microsoft.VisualBasic.Right(frmdate.Month + 100, 2) & 15 & "000000", "yyyyMMddHHmmss", Nothing)
                         Adjusttime = "08"
                     Case Else
-                        tempdate = Date.ParseExact(frmdate.Year & Microsoft.VisualBasic.Right(frmdate.Month + 100, 2) & 7 & "000000", "yyyyMMddHHmmss", Nothing)
+                        tempdate = Date.ParseExact(frmdate.Year & Microsoft.VisualBasic.Right(frmdate.Month + 100, 2) & "07" & "000000", "yyyyMMddHHmmss", Nothing)
                         Adjusttime = "01"
 
                 End Select
