@@ -156,7 +156,14 @@ Public Class Service1
     ''' </summary>
     Private Sub myTimer_Elapsed(obj As Object, e As EventArgs)
         StringWriteLine(Logfile, "timer starts  " & Now.ToLocalTime.ToString, True)
-        myProcess()
+        Try
+            myProcess()
+        Catch ex As Exception
+            ' myProcess stopped before adding back the handler that it removed; without it no later
+            ' tick would run.
+            StringWriteLine(Logfile, ex.Message & " error in myProcess " & Now.ToLocalTime.ToString, True)
+            AddHandler myTimer.Elapsed, AddressOf Me.myTimer_Elapsed
+        End Try
         StringWriteLine(Logfile, "timer ends  " & Now.ToLocalTime.ToString, True)
     End Sub
     ''' <summary>
@@ -182,7 +189,7 @@ Public Class Service1
         mStringList = (File.ReadAllLines(paramfile)).ToList
 
 
-        mmsg = mStringList(0).Split("=")
+        mmsg = Split(mStringList(0), "=", 2)
         mmsg1 = mmsg(1).Split("|")
         mparam = mmsg(0).Trim.ToLower
 
@@ -276,7 +283,7 @@ Public Class Service1
                                 wc.Headers(System.Net.HttpRequestHeader.ContentType) = "application/x-www-form-urlencoded"
                                 ' Logs in again for each file by posting form-encoded credentials
                                 ' to apiurl/token.
-                                token = wc.UploadString(apiurl & "/token", "username=" & username & "&password=" & password & "&grant_type=password")
+                                token = wc.UploadString(apiurl & "/token", "username=" & System.Net.WebUtility.UrlEncode(username) & "&password=" & System.Net.WebUtility.UrlEncode(password) & "&grant_type=password")
                                 StringWriteLine(Logfile, "tokenvalue received", True)
 
                             Catch ex As Exception

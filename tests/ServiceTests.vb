@@ -18,7 +18,7 @@ Public Class ServiceTests
         probe.Stop()
         Directory.CreateDirectory(Received)
         Dim api As MethodInfo = Assembly.LoadFrom(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "WebApi.exe")).GetType("ImsService.WebApi").GetMethod("Main")
-        Dim server As New Thread(Sub() api.Invoke(Nothing, New Object() {New String() {ApiUrl, "user", "pass", Received}}))
+        Dim server As New Thread(Sub() api.Invoke(Nothing, New Object() {New String() {ApiUrl, "user", "p=ss&w+rd", Received}}))
         server.IsBackground = True
         server.Start()
         Thread.Sleep(500)
@@ -56,7 +56,7 @@ Public Class ServiceTests
 
     <Fact>
     Sub StartLogsTheSettingsAndStartsTheScheduler()
-        Dim line As String = Settings("20201201", "pass", "PB1011220.json")
+        Dim line As String = Settings("20201201", "p=ss&w+rd", "PB1011220.json")
         Invoke("OnStart", New Object() {New String() {}})
         Dim log As String = File.ReadAllText(LogFile)
         Assert.Contains("onstart", log)
@@ -77,7 +77,7 @@ Public Class ServiceTests
         For Each prefix As String In prefixes.Keys
             File.WriteAllText(Path.Combine(Folder, "out", prefix & "B1011220.json"), "{""file"":""" & prefix & """}")
         Next
-        Dim line As String = Settings("20201201", "pass", String.Join("~", prefixes.Keys.Select(Function(p) p & "B1011220.json")))
+        Dim line As String = Settings("20201201", "p=ss&w+rd", String.Join("~", prefixes.Keys.Select(Function(p) p & "B1011220.json")))
         StartAndTick()
 
         Assert.Equal(line, File.ReadAllText("imserv.txt").Trim())
@@ -96,7 +96,7 @@ Public Class ServiceTests
     <Fact>
     Sub TickThatIsNotDueRunsNothing()
         For Each day As String In {Now.ToString("yyyyMMdd"), "Next20201201"}
-            Dim line As String = Settings(day, "pass", "PB1011220.json")
+            Dim line As String = Settings(day, "p=ss&w+rd", "PB1011220.json")
             File.WriteAllText(Path.Combine(Folder, "out", "PB1011220.json"), "{}")
             StartAndTick()
             Assert.False(File.Exists("imserv.txt"))
@@ -106,8 +106,25 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Sub TickWithBrokenSettingsKeepsTheTimerRunning()
+        Settings(Now.ToString("yyyyMMdd"), "p=ss&w+rd", "PB1011220.json")
+        Invoke("OnStart", New Object() {New String() {}})
+        File.WriteAllText(SettingsFile, "")
+        Invoke("myTimer_Elapsed", Nothing, EventArgs.Empty)
+        Assert.Contains("error in myProcess", File.ReadAllText(LogFile))
+        Settings("20201201", "p=ss&w+rd", "PB1011220.json")
+        Dim timer As Timers.Timer = GetType(Service1).GetField("myTimer", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(Service)
+        Dim ticked As New ManualResetEvent(False)
+        AddHandler timer.Elapsed, Sub() ticked.Set()
+        timer.AutoReset = False
+        timer.Interval = 100
+        Assert.True(ticked.WaitOne(20000))
+        Assert.True(File.Exists("imserv.txt"))
+    End Sub
+
+    <Fact>
     Sub MissingFileIsLoggedAndKeepsTheSchedule()
-        Dim line As String = Settings("20201201", "pass", "PB1011220.json")
+        Dim line As String = Settings("20201201", "p=ss&w+rd", "PB1011220.json")
         StartAndTick()
         Assert.Contains("file not exists out/PB1011220.json", File.ReadAllText(LogFile))
         Assert.Equal(line, File.ReadAllText(SettingsFile).Trim())
