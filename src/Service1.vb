@@ -220,30 +220,30 @@ Public Class Service1
 
             ' The whole first settings line is passed to the export program as its command-line
             ' text.
-            Dim mprevsettingdate As String = mStringList(0)
+            Dim mprevsetting As String = mStringList(0)
 
             ' Field 6 is passed to NextDateByPeriod in the position that selects the period
             ' branch.
-            Dim mlastdate As String = mmsg1(6)
-            Dim muploadperiod As Integer = CInt(mmsg1(8))
+            Dim muploadperiod As String = mmsg1(6)
+            Dim mrepeat As Integer = CInt(mmsg1(8))
             Dim mFinished As Boolean = False
 
-            StringWriteLine(Logfile, "old mparam " & mprevsettingdate, True)
+            StringWriteLine(Logfile, "old mparam " & mprevsetting, True)
             Try
 
                 Dim startInfo As New ProcessStartInfo()
 
                 startInfo.FileName = exe_path
-                startInfo.Arguments = mprevsettingdate
+                startInfo.Arguments = mprevsetting
 
                 startInfo.WindowStyle = ProcessWindowStyle.Hidden
                 StringWriteLine(Logfile, "process im_serv starts " & Now.ToLocalTime.ToString, True)
-                Dim ms5 As Process = Process.Start(startInfo)
+                Dim exe_process As Process = Process.Start(startInfo)
                 ' Blocks this timer thread until the export program exits; its exit code is not
                 ' examined.
-                ms5.WaitForExit()
-                ms5.Close()
-                ms5.Dispose()
+                exe_process.WaitForExit()
+                exe_process.Close()
+                exe_process.Dispose()
                 StringWriteLine(Logfile, vbCrLf & "process im_serv ends " & Now.ToLocalTime.ToString, True)
 
                 ' Set only when the process started and was waited on without throwing.
@@ -293,33 +293,33 @@ Public Class Service1
                         End Using
 
 
-                        Dim m1 As String
+                        Dim mendpoint As String
                         ' Picks the endpoint from the file-name prefix, with later rules
                         ' overriding earlier ones: "SAS..." gives stockandsale, another name
                         ' starting with S gives transactionmaster, and P, C and M give product,
                         ' customer and price endpoints.
-                        m1 = IIf(Left(mfiles(x), 1).ToUpper = "P", "api/productmaster", "")
-                        m1 = IIf(Left(mfiles(x), 1).ToUpper = "C", "api/customermaster", m1)
-                        m1 = IIf(Left(mfiles(x), 1).ToUpper = "M", "api/pricedata", m1)
-                        m1 = IIf(Left(mfiles(x), 3).ToUpper = "SAS", "api/stockandsale", m1)
+                        mendpoint = IIf(Left(mfiles(x), 1).ToUpper = "P", "api/productmaster", "")
+                        mendpoint = IIf(Left(mfiles(x), 1).ToUpper = "C", "api/customermaster", mendpoint)
+                        mendpoint = IIf(Left(mfiles(x), 1).ToUpper = "M", "api/pricedata", mendpoint)
+                        mendpoint = IIf(Left(mfiles(x), 3).ToUpper = "SAS", "api/stockandsale", mendpoint)
                         ' Runs only when nothing matched above, so a "SAS" name keeps
-                        ' stockandsale; with an unknown prefix m1 stays empty and the post goes to
+                        ' stockandsale; with an unknown prefix mendpoint stays empty and the post goes to
                         ' apiurl plus "/".
-                        If m1.Length = 0 Then m1 = IIf(Left(mfiles(x), 1).ToUpper = "S", "api/transactionmaster", m1)
+                        If mendpoint.Length = 0 Then mendpoint = IIf(Left(mfiles(x), 1).ToUpper = "S", "api/transactionmaster", mendpoint)
 
-                        Dim m2 As String
-                        m2 = IIf(Left(mfiles(x), 1).ToUpper = "P", "", "")
-                        m2 = IIf(Left(mfiles(x), 1).ToUpper = "C", "customer", m2)
-                        m2 = IIf(Left(mfiles(x), 1).ToUpper = "M", "", m2)
-                        m2 = IIf(Left(mfiles(x), 3).ToUpper = "SAS", "stockandsale", m2)
-                        If m2.Length = 0 Then m2 = IIf(Left(mfiles(x), 1).ToUpper = "S", "", m2)
-                        ' m2 is always empty here, so the request body is the raw file text.
-                        m2 = ""
+                        Dim mformfield As String
+                        mformfield = IIf(Left(mfiles(x), 1).ToUpper = "P", "", "")
+                        mformfield = IIf(Left(mfiles(x), 1).ToUpper = "C", "customer", mformfield)
+                        mformfield = IIf(Left(mfiles(x), 1).ToUpper = "M", "", mformfield)
+                        mformfield = IIf(Left(mfiles(x), 3).ToUpper = "SAS", "stockandsale", mformfield)
+                        If mformfield.Length = 0 Then mformfield = IIf(Left(mfiles(x), 1).ToUpper = "S", "", mformfield)
+                        ' mformfield is always empty here, so the request body is the raw file text.
+                        mformfield = ""
 
 
                         Dim mcontent As String = File.ReadAllText(mAwacsPath & mfiles(x))
-                        Dim minput As String = IIf(m2.Length > 0, m2 & "=" & mcontent, mcontent)
-                        Dim murl As String = apiurl & "/" & m1
+                        Dim minput As String = IIf(mformfield.Length > 0, mformfield & "=" & mcontent, mcontent)
+                        Dim murl As String = apiurl & "/" & mendpoint
 
                         Dim responseString As String = ""
 
@@ -370,7 +370,7 @@ Public Class Service1
                         StringWriteLine(Logfile, "line no 149 " & Now.ToLocalTime.ToString, True)
                         ' By position, field 0 padded is parsed as the last date, field 6 chooses
                         ' the period branch, and field 8 fills the last parameter.
-                        Dim nextdate As String = NextDateByPeriod(mprevtime, mtranstime, mlasttime, mlastdate, muploadperiod)
+                        Dim nextdate As String = NextDateByPeriod(mprevtime, mtranstime, mlasttime, muploadperiod, mrepeat)
                         StringWriteLine(Logfile, "line no 151 " & Now.ToLocalTime.ToString, True)
 
 
