@@ -26,7 +26,7 @@ Public Class Service1
 
 
     ''' <summary>
-    ''' Shared timer: SchedulerProcess sets it up, and myProcess detaches and reattaches its Elapsed
+    ''' Timer: SchedulerProcess sets it up, and myProcess detaches and reattaches its Elapsed
     ''' handler around each run.
     ''' </summary>
     Dim myTimer As New System.Timers.Timer
@@ -53,12 +53,12 @@ Public Class Service1
         Dim mmodule As String
         mStringList = (File.ReadAllLines(paramfile)).ToList
 
-        StringWriteLine(Logfile, mStringList(0).ToString & " " & Now.ToLocalTime.ToString, True)
+        StringWriteLine(Logfile, mStringList(0) & " " & Now.ToLocalTime.ToString, True)
 
         ' Splits on every '='; element 1 is the '|' field list and element 0 is the key, and
         ' myProcess later rejoins them with '='.
         mmsg = mStringList(0).Split("=")
-        StringWriteLine(Logfile, mmsg(1).ToString & " " & Now.ToLocalTime.ToString, True)
+        StringWriteLine(Logfile, mmsg(1) & " " & Now.ToLocalTime.ToString, True)
 
 
         mmsg1 = mmsg(1).Split("|")
@@ -70,7 +70,7 @@ Public Class Service1
         ' Implicit String-to-Integer conversion; a non-numeric field 8 throws InvalidCastException
         ' here.
         mtime = mmsg1(8)
-        StringWriteLine(Logfile, mStringList(0).ToString & " " & Now.ToLocalTime.ToString, True)
+        StringWriteLine(Logfile, mStringList(0) & " " & Now.ToLocalTime.ToString, True)
 
         SchedulerProcess()
     End Sub
@@ -500,7 +500,6 @@ Public Class Service1
                 tempdate = Date.ParseExact(frmdate.Year & Microsoft.VisualBasic.Right(frmdate.Month + 100, 2) & "01000000", "yyyyMMddHHmmss", Nothing)
                 tempdate = tempdate - TimeSpan.FromDays(1)
             End If
-            lastnextdate = tempdate.ToString("yyyyMMddHHmmss")
             lastnextdate = Left(tempdate.ToString("yyyyMMddHHmmss"), 8) & "000000"
             ' PrevTime and TransTime both become the 1st of the result's month.
             PrevTime = Left(lastnextdate, 6) & "01000000"
@@ -539,7 +538,6 @@ Public Class Service1
                 End If
             End If
 
-            lastnextdate = tempdate.ToString("yyyyMMddHHmmss")
             lastnextdate = Left(tempdate.ToString("yyyyMMddHHmmss"), 8) & "000000"
             PrevTime = Left(lastnextdate, 6) & "01000000"
             TransTime = Left(lastnextdate, 6) & Adjusttime & "000000"
@@ -587,7 +585,6 @@ Public Class Service1
 
             End If
 
-            lastnextdate = tempdate.ToString("yyyyMMddHHmmss")
             lastnextdate = Left(tempdate.ToString("yyyyMMddHHmmss"), 8) & "000000"
             PrevTime = Left(lastnextdate, 6) & "01000000"
             TransTime = Left(lastnextdate, 6) & Adjusttime & "000000"
